@@ -271,19 +271,19 @@ Public Class PreservationInfo
         End If
 
         Dim attributeValue As String
-        attributeValue = node.Attributes.Item("resultType").Value
+        attributeValue = node.Attributes("resultType").Value
         Integer.TryParse(attributeValue, ResultType)
 
 
-        Me.VirtualPath = node.Attributes.Item("virtualPath").Value
-        Me.Hash = node.Attributes.Item("hash").Value
-        Me.FileHash = node.Attributes.Item("filehash").Value
+        Me.VirtualPath = node.Attributes("virtualPath").Value
+        Me.Hash = node.Attributes("hash").Value
+        Me.FileHash = node.Attributes("filehash").Value
 
-        attributeValue = node.Attributes.Item("flags").Value
+        attributeValue = node.Attributes("flags").Value
         ' *** Retrieve the Hex digit as string
         Integer.TryParse(attributeValue, Me.Flags)
-        Me.AssemblyName = node.Attributes.Item("assembly").Value
-        Me.TypeName = node.Attributes.Item("type").Value
+        Me.AssemblyName = node.Attributes("assembly").Value
+        Me.TypeName = node.Attributes("type").Value
 
         ' *** Load up the dependencies 
         Dim depNodes As XmlNodeList = node.SelectNodes("filedeps/filedep")
@@ -292,7 +292,7 @@ Public Class PreservationInfo
         Dim index As Integer
 
         For index = 0 To depNodes.Count - 1
-            Me.FileDeps(index) = depNodes.Item(index).Attributes.Item("name").Value
+            Me.FileDeps(index) = depNodes.Item(index).Attributes("name").Value
         Next
 
         ' *** Find any items that match the source files
