@@ -64,7 +64,7 @@ Public Class AspExplorerModule : Implements IHttpModule
     End Sub
 
     ''' <summary>
-    ''' This method checks if we have source=true on the query string
+    ''' This method checks if we have source=true on the query string of a local request
     ''' If we do, it attaches to the Page.PreRenderComplete event and overrides
     ''' the page renderer with a custom render mehtod
     ''' </summary>
@@ -75,7 +75,7 @@ Public Class AspExplorerModule : Implements IHttpModule
         Dim thePage As Page = TryCast(handler, Page)
 
         ' *** The real work is done in the HookUpPage method
-        If Not thePage Is Nothing And IsSourceRequest() Then
+        If Not thePage Is Nothing And IsSourceRequest() And _app.Request.IsLocal Then
             HookUpPage(thePage)
         End If
     End Sub
@@ -135,6 +135,9 @@ Public Class AspExplorerModule : Implements IHttpModule
     Private Function GetWebPageInfo(ByVal thePage As Page) As String
         ' *** Get preservation info
         Dim pageData As PreservationInfo = GetPreservationInfo(thePage.Request)
+        If pageData Is Nothing Then
+            Return "<div>No preservation information for this page</div>"
+        End If
 
         ' *** Format the data into an HTML string
         Dim sb As New StringBuilder("<div>")
@@ -218,7 +221,7 @@ Public Class AspExplorerModule : Implements IHttpModule
             End If
 
             pi = New PreservationInfo(file)
-            If String.Equals(pi.VirtualPath, request.Url.LocalPath) Then
+            If String.Equals(pi.VirtualPath, request.Url.LocalPath, StringComparison.OrdinalIgnoreCase) Then
                 Exit For
             End If
         Next
@@ -281,7 +284,7 @@ Public Class PreservationInfo
 
         attributeValue = node.Attributes("flags").Value
         ' *** Retrieve the Hex digit as string
-        Integer.TryParse(attributeValue, Me.Flags)
+        Integer.TryParse(attributeValue, System.Globalization.NumberStyles.HexNumber, Nothing, Me.Flags)
         Me.AssemblyName = node.Attributes("assembly").Value
         Me.TypeName = node.Attributes("type").Value
 
