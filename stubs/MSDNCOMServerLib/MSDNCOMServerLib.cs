@@ -1,6 +1,5 @@
 // Stand-in for the interop types of the COM server's type library (MSDNCOMServerLib), which can't be
 // had here. There is no COM, so MyCOMServerClass is a plain class that does the server's work.
-using System;
 using System.Runtime.InteropServices;
 
 namespace MSDNCOMServerLib
@@ -20,7 +19,6 @@ namespace MSDNCOMServerLib
     {
         public void MyCOMServerMethod(ref string sArg1, ref MyTestStruct testStruct)
         {
-            Console.WriteLine("MyCOMServerMethod: {0}, {1}", sArg1, testStruct.sName);
             sArg1 = "Changed by the server: " + sArg1;
             testStruct.sName = "Changed by the server: " + testStruct.sName;
         }
